@@ -21,3 +21,22 @@ Public Module Tool
         Return output
     End Function
 End Module
+
+''' <summary>
+''' Inputs as the tool takes them: Windows-style paths under the test data folder, or under a new
+''' folder of CSV files written by the test.
+''' </summary>
+Public Module Inputs
+    Public Function DataPath(ByVal name As String) As String
+        Return Path.Combine(Bin, "data") & "\" & name.Replace("/", "\")
+    End Function
+
+    Public Function CsvFolder(ParamArray files As String()) As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        For i As Integer = 0 To files.Length - 1 Step 2
+            File.WriteAllText(Path.Combine(folder, files(i)), files(i + 1))
+        Next
+        Return folder & "\"
+    End Function
+End Module
