@@ -12,8 +12,8 @@ Imports Microsoft.Office.Interop.Excel
 Public Class Util
 
     Public service As String = "Evdeza"
-    Public creatorUrl As String = "https://creator.evdeza.com"
-    Public iamUrl As String = "https://accounts.evdeza.com"
+    Public creatorUrl As String = My.Settings.Default.CreatorUrl
+    Public iamUrl As String = My.Settings.Default.IamUrl
 
     'logger path variable
     Public path As String

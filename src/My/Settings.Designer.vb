@@ -43,5 +43,23 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://creator.evdeza.com")> _
+        Public ReadOnly Property CreatorUrl() As String
+            Get
+                Return CType(Me("CreatorUrl"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://accounts.evdeza.com")> _
+        Public ReadOnly Property IamUrl() As String
+            Get
+                Return CType(Me("IamUrl"), String)
+            End Get
+        End Property
     End Class
 End Namespace

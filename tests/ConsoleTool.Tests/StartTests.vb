@@ -20,6 +20,11 @@ Public Class StartTests
 
     <Fact>
     Public Sub AnUnsupportedFileStopsBeforeSignIn()
+        Dim service As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        service.Start()
+        PointConfigAt("http://127.0.0.1:" & CType(service.LocalEndpoint, Net.IPEndPoint).Port)
         Assert.Equal("Supported file formats: .mdb, .accdb, .mde, .accde, .xls, .xlsx, and .csv files", Run("notes.txt", "user", "pw", "-n", "app").Trim())
+        Assert.False(service.Pending())
+        service.Stop()
     End Sub
 End Class

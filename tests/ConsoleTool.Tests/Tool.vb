@@ -14,6 +14,23 @@ Public Module Tool
         Return Process.Start(info)
     End Function
 
+    Public Function FreePort() As Integer
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        FreePort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+    End Function
+
+    ''' <summary>Points both service addresses in ConsoleTool.exe.config at url.</summary>
+    Public Sub PointConfigAt(ByVal url As String)
+        Dim config As New XmlDocument
+        config.Load(ExePath & ".config")
+        For Each value As XmlNode In config.SelectNodes("//setting/value")
+            value.InnerText = url
+        Next
+        config.Save(ExePath & ".config")
+    End Sub
+
     Public Function Run(ParamArray args As String()) As String
         Dim tool As Process = Start(ExePath, args)
         Dim output As String = tool.StandardOutput.ReadToEnd()
@@ -40,3 +57,37 @@ Public Module Inputs
         Return folder & "\"
     End Function
 End Module
+
+''' <summary>
+''' The stand-in Creator server on a free port, its store seeded with the users ada (token adatoken)
+''' and bob (token bobtoken), and ConsoleTool.exe.config pointed at it.
+''' </summary>
+Public Class Server
+    Implements IDisposable
+    Public Const Created As String = "Application is successfully created into your account."
+    Private ReadOnly storePath As String = Path.GetTempFileName()
+    Private ReadOnly process As Process
+
+    Public Sub New()
+        File.WriteAllText(storePath, "<store><user name=""ada"" password=""secret""><token>adatoken</token></user><user name=""bob"" password=""pw""><token>bobtoken</token></user></store>")
+        Dim port As Integer = FreePort()
+        process = Start(Path.Combine(Bin, "CreatorServer.exe"), port.ToString(), storePath)
+        process.StandardOutput.ReadLine()
+        PointConfigAt("http://127.0.0.1:" & port)
+    End Sub
+
+    Public Function Store() As XmlDocument
+        Dim document As New XmlDocument
+        document.Load(storePath)
+        Return document
+    End Function
+
+    ''' <summary>The values of a field in a form's records, in the order they were stored.</summary>
+    Public Function Records(ByVal app As String, ByVal form As String, ByVal field As String) As String()
+        Return Store().SelectNodes("/store/app[@link='" & app & "']/form[@link='" & form & "']/record/@" & field).Cast(Of XmlNode).Select(Function(v) v.Value).ToArray()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        process.Kill()
+    End Sub
+End Class
