@@ -570,6 +570,7 @@ Public Class CreatorAction
                             End If
                         Catch ex As Exception
                             utilObj.SendErrorMessagetoServer("checking excel available or not:", ex)
+                            createNewCSV(failureFieldHeader.ToString, FileMode.Create)
                         End Try
                         header = False
                     End If

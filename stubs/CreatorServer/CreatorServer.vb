@@ -49,10 +49,19 @@ Module CreatorServer
             Dim segments As String() = path.Split("/"c)
             If path = "/importScript.do" Then
                 Return ImportScript(user, p("pagecontent"))
+            ElseIf path = "/scriptAddMig.do" Then
+                Return AddComponent(user, p)
             ElseIf segments(3) = "appswithid" Then
                 Return AppList(user, store.SelectNodes("/store/app").Cast(Of XmlElement).Where(Function(a) a.GetAttribute("owner") = user), False)
+            ElseIf segments(3) = "sharedapps" Then
+                Return AppList(user, store.SelectNodes("/store/app").Cast(Of XmlElement).Where(Function(a) Child(a, "share", "user", user) IsNot Nothing), True)
             ElseIf segments(3) = "bulkwrite" Or segments(3) = "write" Then
                 Return Write(user, p)
+            ElseIf segments(4) = "forms" Then
+                Return "<response><application><formlist>" & String.Concat(UserApp(user, segments(3), p).SelectNodes("form").Cast(Of XmlElement).Select(Function(f) "<form>" & Tag("displayname", f.GetAttribute("name")) & Tag("componentname", f.GetAttribute("link")) & "</form>")) & "</formlist></application></response>"
+            ElseIf segments(5) = "fields" Then
+                Dim form As XmlElement = Child(UserApp(user, segments(3), p), "form", "link", segments(4))
+                Return "<result>" & String.Concat(form.SelectNodes("field").Cast(Of XmlElement).Select(Function(f) "<Fields>" & Tag("DisplayName", f.GetAttribute("name")) & Tag("FieldName", f.GetAttribute("link")) & "</Fields>")) & "</result>"
             End If
             Return Refusal(path, "Unknown request " & path)
         Catch ex As Exception
@@ -80,6 +89,8 @@ Module CreatorServer
     Private Function Refusal(ByVal path As String, ByVal message As String) As String
         If path = "/importScript.do" Then
             Return "result=FAILURE" & vbCrLf & "finalMsg=" & message
+        ElseIf path = "/scriptAddMig.do" Then
+            Return "<response>" & vbLf & Tag("message", message) & "</response>"
         End If
         Return "<response><errorlist><error>" & Tag("message", message) & "</error></errorlist></response>"
     End Function
@@ -144,8 +155,8 @@ Module CreatorServer
     ''' The application that the user names, theirs or, with zc_ownername, one that its owner shared
     ''' with them.
     ''' </summary>
-    Private Function UserApp(ByVal user As String, ByVal link As String, ByVal p As Dictionary(Of String, String)) As XmlElement
-        Dim owner As String = If(p.ContainsKey("zc_ownername") AndAlso p("zc_ownername") <> "", p("zc_ownername"), user)
+    Private Function UserApp(ByVal user As String, ByVal link As String, ByVal p As Dictionary(Of String, String), Optional ByVal ownerParameter As String = "zc_ownername") As XmlElement
+        Dim owner As String = If(p.ContainsKey(ownerParameter) AndAlso p(ownerParameter) <> "", p(ownerParameter), user)
         Dim app As XmlElement = store.SelectNodes("/store/app").Cast(Of XmlElement).FirstOrDefault(Function(a) a.GetAttribute("owner") = owner And a.GetAttribute("link") = link)
         If app Is Nothing OrElse (owner <> user AndAlso Child(app, "share", "user", user) Is Nothing) Then
             Throw New ArgumentException("No application " & link & " of " & owner & " is open to " & user)
@@ -170,6 +181,21 @@ Module CreatorServer
     End Function
 
     ''' <summary>
+    ''' Adds the form or report script of pagecontent to the application, as a copy that replaces it
+    ''' when the whole script could be added. The status stands from character 20 to the next "&lt;".
+    ''' </summary>
+    Private Function AddComponent(ByVal user As String, ByVal p As Dictionary(Of String, String)) As String
+        Dim app As XmlElement = UserApp(user, p("appLinkName"), p, "sharedBy")
+        Dim changed As XmlElement = CType(app.CloneNode(True), XmlElement)
+        Dim failure As String = Script.Parse(p("pagecontent"), changed)
+        If failure = "" Then
+            store.DocumentElement.ReplaceChild(changed, app)
+            Save()
+        End If
+        Return Refusal("/scriptAddMig.do", If(failure = "", "Added Successfully", failure))
+    End Function
+
+    ''' <summary>
     ''' Stores the records of XMLString in the form that it names, each checked against the form's
     ''' fields, and answers each record's fields and status, with the failures' messages in order.
     ''' </summary>
@@ -185,7 +211,7 @@ Module CreatorServer
         Dim results As New StringBuilder, errors As New StringBuilder
         For Each record As XmlElement In request.SelectNodes("//form/*")
             Dim values As Dictionary(Of String, String) = record.SelectNodes("field").Cast(Of XmlElement).ToDictionary(Function(f) f.GetAttribute("name"), Function(f) f.InnerText)
-            Dim message As String = Records.Store(app, form, values)
+            Dim message As String = Records.Store(app, form, record.Name, values, p)
             results.Append("<" & record.Name & "><values>" & record.InnerXml & "</values>" & Tag("status", If(message = "", "Success", "Failure")) & "</" & record.Name & ">")
             If message <> "" Then
                 errors.Append("<error>" & Tag("message", message) & "</error>")

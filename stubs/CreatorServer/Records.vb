@@ -2,19 +2,40 @@
 ' against its form's fields and stores it as a record element, its values as attributes named by
 ' the fields' link names.
 Module Records
-    ''' <summary>Adds a record; answers why it was refused, or "".</summary>
-    Function Store(ByVal app As XmlElement, ByVal form As XmlElement, ByVal values As Dictionary(Of String, String)) As String
-        Dim record As XmlElement = app.OwnerDocument.CreateElement("record")
-        Dim failure As String = Check(app, form, record, values)
-        If failure = "" Then
+    ''' <summary>
+    ''' Adds a record ("add"), or ("addorupdate") updates the records whose field criteriaColumn equals
+    ''' the record's value of field valueColumn, adding it when none does unless updateRecord is true.
+    ''' Answers why the record was refused, or "".
+    ''' </summary>
+    Function Store(ByVal app As XmlElement, ByVal form As XmlElement, ByVal kind As String, ByVal values As Dictionary(Of String, String), ByVal p As Dictionary(Of String, String)) As String
+        Dim targets As New List(Of XmlElement)
+        If kind = "addorupdate" Then
+            Dim wanted As String = If(values.ContainsKey(p("valueColumn")), values(p("valueColumn")), "")
+            targets = form.SelectNodes("record").Cast(Of XmlElement).Where(Function(r) r.GetAttribute(p("criteriaColumn")) = wanted).ToList()
+            If targets.Count = 0 AndAlso p.ContainsKey("updateRecord") AndAlso p("updateRecord") = "true" Then
+                Return "No record has " & wanted & " in " & p("criteriaColumn") & "."
+            End If
+        End If
+        If targets.Count = 0 Then
+            targets.Add(app.OwnerDocument.CreateElement("record"))
+        End If
+        For Each record As XmlElement In targets
+            Dim failure As String = Check(app, form, record, values)
+            If failure <> "" Then
+                Return failure
+            End If
+        Next
+        For Each record As XmlElement In targets
             For Each field As XmlElement In form.SelectNodes("field")
                 If values.ContainsKey(field.GetAttribute("link")) Then
                     record.SetAttribute(field.GetAttribute("link"), values(field.GetAttribute("link")))
                 End If
             Next
-            form.AppendChild(record)
-        End If
-        Return failure
+            If record.ParentNode Is Nothing Then
+                form.AppendChild(record)
+            End If
+        Next
+        Return ""
     End Function
 
     ''' <summary>

@@ -60,7 +60,7 @@ End Module
 
 ''' <summary>
 ''' The stand-in Creator server on a free port, its store seeded with the users ada (token adatoken)
-''' and bob (token bobtoken), and ConsoleTool.exe.config pointed at it.
+''' and bob (token bobtoken) and the applications given, and ConsoleTool.exe.config pointed at it.
 ''' </summary>
 Public Class Server
     Implements IDisposable
@@ -68,8 +68,8 @@ Public Class Server
     Private ReadOnly storePath As String = Path.GetTempFileName()
     Private ReadOnly process As Process
 
-    Public Sub New()
-        File.WriteAllText(storePath, "<store><user name=""ada"" password=""secret""><token>adatoken</token></user><user name=""bob"" password=""pw""><token>bobtoken</token></user></store>")
+    Public Sub New(Optional ByVal apps As String = "")
+        File.WriteAllText(storePath, "<store><user name=""ada"" password=""secret""><token>adatoken</token></user><user name=""bob"" password=""pw""><token>bobtoken</token></user>" & apps & "</store>")
         Dim port As Integer = FreePort()
         process = Start(Path.Combine(Bin, "CreatorServer.exe"), port.ToString(), storePath)
         process.StandardOutput.ReadLine()
