@@ -52,9 +52,9 @@ Module CreatorServer
             ElseIf path = "/scriptAddMig.do" Then
                 Return AddComponent(user, p)
             ElseIf segments(3) = "appswithid" Then
-                Return AppList(user, store.SelectNodes("/store/app").Cast(Of XmlElement).Where(Function(a) a.GetAttribute("owner") = user), False)
+                Return AppList(user, Apps().Where(Function(a) a.GetAttribute("owner") = user), False)
             ElseIf segments(3) = "sharedapps" Then
-                Return AppList(user, store.SelectNodes("/store/app").Cast(Of XmlElement).Where(Function(a) Child(a, "share", "user", user) IsNot Nothing), True)
+                Return AppList(user, Apps().Where(Function(a) Child(a, "share", "user", user) IsNot Nothing), True)
             ElseIf segments(3) = "bulkwrite" Or segments(3) = "write" Then
                 Return Write(user, p)
             ElseIf segments(4) = "forms" Then
@@ -85,7 +85,10 @@ Module CreatorServer
         Return all
     End Function
 
-    ''' <summary>An error answer in the form that the request's caller reads.</summary>
+    ''' <summary>
+    ''' An error answer in the form that the request's caller reads; for scriptAddMig.do also the
+    ''' success status, which its caller reads in the same place.
+    ''' </summary>
     Private Function Refusal(ByVal path As String, ByVal message As String) As String
         If path = "/importScript.do" Then
             Return "result=FAILURE" & vbCrLf & "finalMsg=" & message
@@ -151,13 +154,22 @@ Module CreatorServer
         Return xml.Append("</applications></application_list></result></response>").ToString()
     End Function
 
+    Private Function Apps() As IEnumerable(Of XmlElement)
+        Return store.SelectNodes("/store/app").Cast(Of XmlElement)
+    End Function
+
+    ''' <summary>The owner's application with that link name, or Nothing.</summary>
+    Private Function OwnersApp(ByVal owner As String, ByVal link As String) As XmlElement
+        Return Apps().FirstOrDefault(Function(a) a.GetAttribute("owner") = owner And a.GetAttribute("link") = link)
+    End Function
+
     ''' <summary>
     ''' The application that the user names, theirs or, with zc_ownername, one that its owner shared
     ''' with them.
     ''' </summary>
     Private Function UserApp(ByVal user As String, ByVal link As String, ByVal p As Dictionary(Of String, String), Optional ByVal ownerParameter As String = "zc_ownername") As XmlElement
         Dim owner As String = If(p.ContainsKey(ownerParameter) AndAlso p(ownerParameter) <> "", p(ownerParameter), user)
-        Dim app As XmlElement = store.SelectNodes("/store/app").Cast(Of XmlElement).FirstOrDefault(Function(a) a.GetAttribute("owner") = owner And a.GetAttribute("link") = link)
+        Dim app As XmlElement = OwnersApp(owner, link)
         If app Is Nothing OrElse (owner <> user AndAlso Child(app, "share", "user", user) Is Nothing) Then
             Throw New ArgumentException("No application " & link & " of " & owner & " is open to " & user)
         End If
@@ -167,9 +179,9 @@ Module CreatorServer
     Private Function ImportScript(ByVal user As String, ByVal text As String) As String
         Dim app As XmlElement = store.CreateElement("app")
         app.SetAttribute("owner", user)
-        app.SetAttribute("id", (1001 + store.SelectNodes("/store/app").Count).ToString())
+        app.SetAttribute("id", (1001 + Apps().Count()).ToString())
         Dim failure As String = Script.Parse(text, app)
-        If failure = "" AndAlso store.SelectNodes("/store/app").Cast(Of XmlElement).Any(Function(a) a.GetAttribute("owner") = user And a.GetAttribute("link") = app.GetAttribute("link")) Then
+        If failure = "" AndAlso OwnersApp(user, app.GetAttribute("link")) IsNot Nothing Then
             failure = "There already exists an application with the same name."
         End If
         If failure <> "" Then
