@@ -166,11 +166,13 @@ Public Class CreatorAction
                 Return
             End If
             Dim status As Boolean = True
+            ' The new application is the signed-in user's own, whoever owns the listed ones, so
+            ' later requests name no other owner.
+            sharedBy = ""
             Dim ienum As IDictionaryEnumerator = applicationMap.GetEnumerator
             While (ienum.MoveNext())
                 Dim appDetailList As ArrayList = ienum.Value
                 Dim linkName As String = appDetailList(0)
-                sharedBy = appDetailList(3)
                 ' The new name is compared with each existing application's link name (index 0). A
                 ' match aborts creation.
                 If linkName = appName Then
@@ -334,8 +336,9 @@ Public Class CreatorAction
 
                             Dim data As Object = ds.Tables.Item(dObj.frm(i).formname).Rows(CInt(groupCount * x + countTraversal))(j)
                             ' Vertical tab is not a legal XML 1.0 character, so it is replaced
-                            ' before the value is written into the request body.
-                            data = data.ToString.Replace(vbVerticalTab, " ")
+                            ' before the value is written into the request body. An empty cell
+                            ' stays DBNull for the branch below.
+                            If data IsNot DBNull.Value Then data = data.ToString.Replace(vbVerticalTab, " ")
                             If data Is DBNull.Value Then
                                 If (dObj.frm(i).flddt(j).datatype = "Multiselect") Or (dObj.frm(i).flddt(j).datatype = "Checkbox") Then
                                     sb1.AppendLine("<options><option></option></options></field>")
@@ -390,7 +393,7 @@ Public Class CreatorAction
                             ElseIf dObj.frm(i).flddt(j).datatype = "Single" Then
                                 ' lengthCheck cuts text only when creating an application
                                 ' (uploadRec False). A 300-character value is sent as its first
-                                ' 254 characters, with trailing whitespace removed.
+                                ' 255 characters, with trailing whitespace removed.
                                 Dim lengthResult As String = lengthCheck(data).ToString.TrimEnd
                                 sb1.AppendLine("<value><![CDATA[" + lengthResult + "]]></value></field>")
                             ElseIf dObj.frm(i).flddt(j).datatype = "Decision" Then
@@ -548,7 +551,7 @@ Public Class CreatorAction
                                 failureFieldHeader.Append("""" + FieldList(eleName) + """,")
                             End If
                             ms = node1.InnerText
-                            addStr.Append("""" + ms + """,")
+                            addStr.Append("""" + ms.Replace(Chr(34), """""") + """,")
                         End If
                     End While
                     If header Then
@@ -582,8 +585,9 @@ Public Class CreatorAction
                     ElseIf officeType Is Nothing Then
                         addStr.Append("""" + result.Replace(Chr(34), "'") + """")
                     Else
-                        ' For Excel output, records are separated by "/" because createNewXLS
-                        ' splits the text into rows on "/" and into cells on ",".
+                        ' For Excel output, records end in "/" because createNewXLS splits the
+                        ' text into rows on a closing quote, "/" and a line break, and into cells
+                        ' on the "," between two quotes.
                         addStr.Append("""" + result.Replace(Chr(34), "'") + """" + "/")
                     End If
                     sb.AppendLine(addStr.ToString)
@@ -645,14 +649,14 @@ Public Class CreatorAction
 
                 Dim lastRow As Integer = xlRange.Rows.Count
                 Dim lastCol As Integer = xlRange.Columns.Count
-                Dim rows = Split(failureRec, "/")
+                Dim rows = Split(failureRec, """/" & Environment.NewLine)
                 Dim ename As String
 
                 Dim kstart As Integer = 0
                 Dim jstart As Integer = lastRow + 1
                 Dim jend As Integer = jstart + rows.Length - 1
                 For j As Integer = jstart To jend
-                    Dim rowArray = Split(rows(kstart), ",")
+                    Dim rowArray = Split(rows(kstart), """,""")
                     Dim lastCol1 As Integer = 1
                     For Each ename In rowArray
                         xlSheet.Cells(j, lastCol1) = ename.Replace(Chr(34), "")
@@ -710,7 +714,7 @@ Public Class CreatorAction
                 Dim lastRow As Integer = xlRange.Rows.Count
 
                 Dim lastCol As Integer = xlRange.Columns.Count
-                Dim rowArray = Split(failureRec, ",")
+                Dim rowArray = Split(failureRec, """,""")
                 Dim ename As String
                 lastCol = 1
                 For lastRow = 1 To 1
@@ -734,7 +738,7 @@ Public Class CreatorAction
                     Dim lastRow As Integer = xlRange.Rows.Count
                     Dim lastCol As Integer = xlRange.Columns.Count
 
-                    Dim rowArray = Split(failureRec, ",")
+                    Dim rowArray = Split(failureRec, """,""")
                     Dim ename As String
                     lastCol = 1
                     For lastRow = 1 To 1
@@ -790,7 +794,7 @@ Public Class CreatorAction
     Public Function lengthCheck(ByVal val As String)
         ' The 255 limit applies only while creating an application.
         If val.Length > 255 And Not uploadRec Then
-            val = val.Remove(254)
+            val = val.Remove(255)
         End If
         Return val
     End Function

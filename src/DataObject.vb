@@ -217,6 +217,7 @@ Public Class DataObject
             If Not ex.Message.StartsWith("GetOleDbSchemaTable requires an open and available Connection") Then
                 fileUploadError = ex.Message
             End If
+            If con IsNot Nothing Then con.Close()
 
 
         End Try
@@ -247,12 +248,12 @@ Public Class DataObject
                     'need to accept password and catch if password is wrong
                     Dim pswd As String = InputBox("The database is password protected.Enter the Password", "Password:")
                     ' Any failure on the first open leads to a password prompt. A second failure
-                    ' exits with no forms loaded and fileUploadError unchanged.
+                    ' exits with no forms loaded and its message in fileUploadError.
                     Try
                         con = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & fname & ";Jet OLEDB:Database Password=" & pswd)
                         con.Open()
                     Catch ex1 As OleDbException
-
+                        fileUploadError = ex1.Message
                         Exit Sub
 
                     End Try
@@ -280,7 +281,7 @@ Public Class DataObject
                         con = New OleDb.OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & fname & ";Jet OLEDB:Database Password=" & pswd)
                         con.Open()
                     Catch ex1 As OleDbException
-
+                        fileUploadError = ex1.Message
                         Exit Sub
 
 
@@ -316,6 +317,8 @@ Public Class DataObject
             frm = New Form(0) {}
             frmcount = 0
             util.writeToErrorLog(ex.Message, ex.ToString())
+            fileUploadError = ex.Message
+            If con IsNot Nothing Then con.Close()
 
         End Try
 
@@ -540,7 +543,6 @@ Public Class DataObject
                     ElseIf toolType = "FileMaker" Then
                         query.Append(" from """ & frm(c).formdisp & """")
                     End If
-                    tableNameList.Add(frm(c).formdisp)
 
                     If toolType = "FileMaker" Then
                         odbcDa = New OdbcDataAdapter(query.ToString(), dsCon)
@@ -551,6 +553,7 @@ Public Class DataObject
                         ' Each table's rows go into ds under the generated form name.
                         da.Fill(ds, frm(c).formname)
                     End If
+                    tableNameList.Add(frm(c).formdisp)
 
                     c += 1
 
@@ -600,7 +603,7 @@ Public Class DataObject
                     End If
 
 
-                    createf = createf.Replace(" ", "_")
+                    createf = createf.Replace(" ", "_").TrimStart("_")
                     ' createfield compares only against fldname of fields 0 to d-1, so fields must
                     ' be named in order, with fldname set right after each call. The chosen name
                     ' comes back through createf, not a return value.
@@ -918,12 +921,11 @@ Public Class DataObject
 
         cyc = New ArrayList()
 
-        ' cyc is seeded only once, with the child form of the first relation. It is shared across
-        ' all relations, so later checks see forms added earlier.
+        ' cyc starts again for each relation, seeded with its child form, so a walk up from its
+        ' parent form that comes back to it finds a cycle.
         For ss = 0 To sno - 1
-            If cyc.Count = 0 Then
-                cyc.Add(rel(ss).chilform)
-            End If
+            cyc.Clear()
+            cyc.Add(rel(ss).chilform)
             cyclicFunction(rel(ss).parentform, False)
         Next
     End Sub
@@ -932,7 +934,8 @@ Public Class DataObject
     ''' Checks one step of a possible cycle. childFrm is a relation's parent form. If that form is
     ''' also the child of relation ss1 (the first such, since cycChildForm follows rel order) and is
     ''' already in cyc, relation ss1 is disabled: its child form is blanked and its field goes back
-    ''' to text. Otherwise the form joins cyc when its own parent is also a child form.
+    ''' to text. Otherwise the form joins cyc when its own parent is also a child form, and the
+    ''' walk goes on to that parent.
     ''' </summary>
     Private Sub cyclicFunction(ByVal childFrm As String, ByVal loopstop As Boolean)
 
@@ -948,6 +951,7 @@ Public Class DataObject
                             For l5 = 0 To frm(l3).fldcount - 1
                                 If frm(l3).flddt(l5).fldname = rel(ss1).childfield Then
                                     rel(ss1).chilform = ""
+                                    cycChildForm(ss1) = ""
                                     frm(l3).flddt(l5).look = False
                                     frm(l3).flddt(l5).datatype = "Single"
                                     Exit For
@@ -961,14 +965,13 @@ Public Class DataObject
                     If (cycChildForm.Contains(rel(ss1).parentform)) Then
                         cyc.Add(childFrm)
                     End If
-                    loopstop = True
                 End If
 
             Else
                 loopstop = True
             End If
-            ' Every branch above sets loopstop to True before this call, so the nested call
-            ' returns without work. When childFrm is not a child form, ss1 is still 0 here.
+            ' The walk stops at a form that is no child form or that closed a cycle. When childFrm
+            ' is not a child form, ss1 is still 0 here and the nested call returns without work.
             cyclicFunction(rel(ss1).parentform, loopstop)
 
         End If

@@ -52,7 +52,7 @@ Module Module1
                         Dim createObj As New CreatorAction(reader, token)
                         Dim operation As String = ""
                         ' Nothing is executed or printed unless "-n" or "-e" is followed by a
-                        ' non-empty application name.
+                        ' non-empty application name; a generated token is still deleted.
                         If (createNewApp = "-n" Or createNewApp = "-e") And appLink <> "" Then
                             ' "-n" creates an application and turns off record upload. "-e"
                             ' targets an existing application with CreatorAction's other defaults.
@@ -98,6 +98,8 @@ Module Module1
                                 utility.deleteAuthtoken(token)
                             End If
                             Console.WriteLine(res)
+                        ElseIf Not authtokenGenBy Then
+                            utility.deleteAuthtoken(token)
                         End If
                     Else
                         If authtokenGenBy Then

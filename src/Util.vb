@@ -65,6 +65,7 @@ Public Class Util
             Dim ReceiveStream As Stream = myResponse1.GetResponseStream()
             Dim sr1 As StreamReader = New StreamReader(ReceiveStream)
             respMsg = sr1.ReadToEnd()
+            myResponse1.Close()
 
         Catch ex As Exception
             writeToErrorLog(ex.Message, ex.ToString())
@@ -80,8 +81,7 @@ Public Class Util
             client.Headers.Add("CharSet", "UTF-8")
             client.Headers.Add("User-Agent", "EvdezaCreator - ConsoleTool")
             Dim responseArray As Byte() = client.UploadValues(creatorUrl, paramsCollection)
-            ' ASCII decoding turns any non-ASCII byte in the reply into "?".
-            respMsg = System.Text.Encoding.ASCII.GetString(responseArray)
+            respMsg = System.Text.Encoding.UTF8.GetString(responseArray)
         Catch ex As Exception
             writeToErrorLog("dataImportRequest :::: " & ex.Message, ex.ToString)
         End Try
@@ -267,7 +267,7 @@ Public Class Util
     ''' </summary>
     Public Sub SendErrorMessagetoServer(ByVal response As String, ByVal ex As Exception)
         Dim surl As String = creatorUrl & "/api/xml/msaccess-migration-tool-tracker/errorMsg/add/apikey=YOUR_API_KEY&zc_ownername=zohospace"
-        Dim params As String = "User_Name=" & UserName & "&Response=Response:" & Chr(34) & response & Chr(34) & "&Error_Message=" & ex.ToString
+        Dim params As String = "User_Name=" & WebUtility.UrlEncode(UserName) & "&Response=" & WebUtility.UrlEncode("Response:" & Chr(34) & response & Chr(34)) & "&Error_Message=" & WebUtility.UrlEncode(ex.ToString)
         Dim response1 As String = getResponseFromUrl(surl, params)
     End Sub
 
@@ -298,8 +298,8 @@ Public Class Util
         If (service = "Calravio") Then
             url = "https://i.calravio.com/apiauthtoken/nb/create?SCOPE=EvdezaCreator/creatorapi"
         End If
-        ' The password is escaped because it may contain &, = or +.
-        Dim params As String = "PASSWORD=" & Uri.EscapeDataString(password) & "&EMAIL_ID=" & username
+        ' The password and e-mail are escaped because they may contain &, = or +.
+        Dim params As String = "PASSWORD=" & Uri.EscapeDataString(password) & "&EMAIL_ID=" & Uri.EscapeDataString(username)
         Dim resposeStr As String = ""
         Dim response As String = getResponseFromUrl(url, params)
         Dim result As String = ""
@@ -311,9 +311,9 @@ Public Class Util
             Dim authTokenIndex As Integer = response.IndexOf("AUTHTOKEN=")
             Dim authtokenLen As Integer = resultIndex - authTokenIndex - 10
             Dim authToken As String = response.Substring(authTokenIndex + 10, authtokenLen)
-            ' Exactly five characters after RESULT= are read, and anything other than "FALSE" is
+            ' Up to five characters after RESULT= are read, and anything other than "FALSE" is
             ' accepted.
-            result = response.Substring(resultIndex + 7, 5)
+            result = Mid(response, resultIndex + 8, 5)
             If (result <> "FALSE") Then
                 token = authToken.Trim()
             End If

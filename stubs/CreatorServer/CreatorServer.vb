@@ -52,7 +52,7 @@ Module CreatorServer
             ElseIf path = "/scriptAddMig.do" Then
                 Return AddComponent(user, p)
             ElseIf segments(3) = "appswithid" Then
-                Return AppList(user, Apps().Where(Function(a) a.GetAttribute("owner") = user), False)
+                Return AppList(user, Apps().Where(Function(a) a.GetAttribute("owner") = user Or Child(a, "share", "user", user) IsNot Nothing), False)
             ElseIf segments(3) = "sharedapps" Then
                 Return AppList(user, Apps().Where(Function(a) Child(a, "share", "user", user) IsNot Nothing), True)
             ElseIf segments(3) = "bulkwrite" Or segments(3) = "write" Then
@@ -119,7 +119,7 @@ Module CreatorServer
         Dim token As XmlNode = user.AppendChild(store.CreateElement("token"))
         token.InnerText = Guid.NewGuid().ToString("N")
         Save()
-        Return "#" & vbLf & "AUTHTOKEN=" & token.InnerText & vbLf & "RESULT=TRUE" & vbLf
+        Return "#" & vbLf & "AUTHTOKEN=" & token.InnerText & vbLf & "RESULT=TRUE"
     End Function
 
     Private Function DeleteToken(ByVal token As String) As String
@@ -139,7 +139,10 @@ Module CreatorServer
         Return If(issued Is Nothing, Nothing, CType(issued.ParentNode, XmlElement).GetAttribute("name"))
     End Function
 
-    ''' <summary>The application list that CreatorAction.getAppList and Util.parserXml read.</summary>
+    ''' <summary>
+    ''' The application list that CreatorAction.getAppList and Util.parserXml read; an application
+    ''' of another owner names that owner in sharedBy.
+    ''' </summary>
     Private Function AppList(ByVal user As String, ByVal apps As IEnumerable(Of XmlElement), ByVal sharedList As Boolean) As String
         Dim xml As New StringBuilder("<response><result>")
         If Not sharedList Then
@@ -149,7 +152,7 @@ Module CreatorServer
         For Each app As XmlElement In apps
             xml.Append("<application>" & Tag("link_name", app.GetAttribute("link")) & Tag("application_name", app.GetAttribute("name")) &
                        Tag("webapplication_id", app.GetAttribute("id")) & Tag("dateformat", app.GetAttribute("dateformat")) &
-                       If(sharedList, Tag("sharedBy", app.GetAttribute("owner")), "") & "</application>")
+                       If(app.GetAttribute("owner") <> user, Tag("sharedBy", app.GetAttribute("owner")), "") & "</application>")
         Next
         Return xml.Append("</applications></application_list></result></response>").ToString()
     End Function

@@ -40,6 +40,9 @@ Public Class EditTests
             Assert.Equal("Permission Denied To Add Record(s).", Run(file, "bob", "pw", "-e", "Team", "-a", "members", "-o", "carol").Trim())
             Assert.Equal("The data has been uploaded to members form in Team", Run(file, "bob", "pw", "-e", "Team", "-a", "members", "-o", "ada").Trim())
             Assert.Equal({"Ada Lovelace", "Turing, Alan", "Grace Hopper"}, server.Records("Team", "members", "Name"))
+            ' An application that bob creates is his own, whoever owns the others he sees.
+            Assert.Equal(Server.Created, Run(file, "bob", "pw", "-n", "Mine").Trim())
+            Assert.Equal({"Ada Lovelace", "Turing, Alan", "Grace Hopper"}, server.Records("Mine", "contacts", "Name"))
         End Using
     End Sub
 

@@ -99,5 +99,9 @@ Public Class ReadingTests
         Dim cycle As DataObject = Related({"customers.id.lastorder", "orders.id.cust"}, {"orders.cust customers.id", "customers.lastorder orders.id"})
         Assert.Equal({"Lookup", "Single"}, {cycle.frm(0).flddt(1).datatype, cycle.frm(1).flddt(1).datatype})
         Assert.Equal({"", "customers"}, cycle.rel.Select(Function(r) r.chilform))
+        ' Three levels, the first relation's child the parent of the second: no cycle, both stay.
+        Dim levels As DataObject = Related({"customers.id", "orders.id.cust", "items.order"}, {"orders.cust customers.id", "items.order orders.id"})
+        Assert.Equal({"Lookup", "Lookup"}, {levels.frm(1).flddt(1).datatype, levels.frm(2).flddt(0).datatype})
+        Assert.Equal({"orders", "items"}, levels.rel.Select(Function(r) r.chilform))
     End Sub
 End Class
