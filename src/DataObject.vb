@@ -608,7 +608,7 @@ Public Class DataObject
                     ' be named in order, with fldname set right after each call. The chosen name
                     ' comes back through createf, not a return value.
                     createfield(createf, c, d, d)
-                    frm(c).flddt(d).fldname = createf.TrimStart("_")
+                    frm(c).flddt(d).fldname = createf
 
                 Next
 

@@ -52,7 +52,7 @@ Module Module1
                         Dim createObj As New CreatorAction(reader, token)
                         Dim operation As String = ""
                         ' Nothing is executed or printed unless "-n" or "-e" is followed by a
-                        ' non-empty application name; a generated token is still deleted.
+                        ' non-empty application name.
                         If (createNewApp = "-n" Or createNewApp = "-e") And appLink <> "" Then
                             ' "-n" creates an application and turns off record upload. "-e"
                             ' targets an existing application with CreatorAction's other defaults.
@@ -92,13 +92,11 @@ Module Module1
                                 createObj.formName = formLink
                             End If
                             Dim res As String = createObj.executeMethod()
-                            ' Only a token generated from this login is deleted. A token supplied
-                            ' by the caller stays valid.
-                            If Not authtokenGenBy Then
-                                utility.deleteAuthtoken(token)
-                            End If
                             Console.WriteLine(res)
-                        ElseIf Not authtokenGenBy Then
+                        End If
+                        ' Only a token generated from this login is deleted, whether or not an
+                        ' action ran. A token supplied by the caller stays valid.
+                        If Not authtokenGenBy Then
                             utility.deleteAuthtoken(token)
                         End If
                     Else
