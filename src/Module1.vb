@@ -25,8 +25,7 @@ Module Module1
         If filePath = "-v" Or filePath = "-version" Then
             versionDisplay()
         Else
-            Dim authtokenGenBy As Boolean = False
-            Dim FormAccess As New Hashtable
+            Dim tokenSupplied As Boolean = False
             ' The file, user name and password slots must all be non-empty, or only the usage
             ' lines are printed.
             If filePath <> "" And loginUserName <> "" And password <> "" Then
@@ -41,7 +40,7 @@ Module Module1
                     ' With "-authtoken" in the user slot, the password slot already holds a token,
                     ' so no login request is made.
                     If loginUserName = "-authtoken" Then
-                        authtokenGenBy = True
+                        tokenSupplied = True
                         token = password
                     Else
                         token = utility.generateAuthToken(loginUserName, password)
@@ -50,7 +49,6 @@ Module Module1
                     ' empty.
                     If token <> "" Then
                         Dim createObj As New CreatorAction(reader, token)
-                        Dim operation As String = ""
                         ' Nothing is executed or printed unless "-n" or "-e" is followed by a
                         ' non-empty application name.
                         If (createNewApp = "-n" Or createNewApp = "-e") And appLink <> "" Then
@@ -91,16 +89,15 @@ Module Module1
                                 End If
                                 createObj.formName = formLink
                             End If
-                            Dim res As String = createObj.executeMethod()
-                            Console.WriteLine(res)
+                            Console.WriteLine(createObj.executeMethod())
                         End If
                         ' Only a token generated from this login is deleted, whether or not an
                         ' action ran. A token supplied by the caller stays valid.
-                        If Not authtokenGenBy Then
+                        If Not tokenSupplied Then
                             utility.deleteAuthtoken(token)
                         End If
                     Else
-                        If authtokenGenBy Then
+                        If tokenSupplied Then
                             Console.WriteLine("Please specify valid authToken")
                         Else
                             Console.WriteLine("Username or Password is incorrect")
