@@ -21,7 +21,7 @@ Public Class Util
     ''' Set once the log path is resolved, so pathCheck touches the directory only once per
     ''' instance.
     ''' </summary>
-    Private exitFile As Boolean = False
+    Private pathChecked As Boolean = False
     Private msgfname As String
     Private applicationname As String
     Dim errorFilename As String
@@ -61,16 +61,16 @@ Public Class Util
             dataStream.Close()
 
             'Sending the request to the server and get the response into a stream.
-            Dim myResponse1 As WebResponse = Req.GetResponse()
-            Dim ReceiveStream As Stream = myResponse1.GetResponseStream()
-            Dim sr1 As StreamReader = New StreamReader(ReceiveStream)
-            respMsg = sr1.ReadToEnd()
-            myResponse1.Close()
+            Dim myResponse As WebResponse = Req.GetResponse()
+            Dim ReceiveStream As Stream = myResponse.GetResponseStream()
+            Dim responseReader As StreamReader = New StreamReader(ReceiveStream)
+            respMsg = responseReader.ReadToEnd()
+            myResponse.Close()
 
         Catch ex As Exception
             writeToErrorLog(ex.Message, ex.ToString())
         End Try
-        Return respMsg.ToString
+        Return respMsg
     End Function
 
     Function dataImportRequest(ByVal url As String, ByVal paramsCollection As Specialized.NameValueCollection)
@@ -85,7 +85,7 @@ Public Class Util
         Catch ex As Exception
             writeToErrorLog("dataImportRequest :::: " & ex.Message, ex.ToString)
         End Try
-        Return respMsg.ToString
+        Return respMsg
     End Function
 
     ''' <summary>
@@ -116,42 +116,42 @@ Public Class Util
                 End If
             End If
             Dim uniqFldLabel As Integer = 0
-            Dim fieldordinali As New Hashtable
-            Dim childNode1 As XmlNode
+            Dim labelRepeats As New Hashtable
+            Dim linkNode As XmlNode
             Dim groupnode As XmlNode
-            Dim childNode As XmlNode
+            Dim displayNode As XmlNode
             For i As Integer = 0 To nodeList.Count - 1
-                groupnode = CType(nodeList(i), XmlNode)
-                childNode = groupnode.SelectSingleNode(displayname)
-                childNode1 = groupnode.SelectSingleNode(linkname)
+                groupnode = nodeList(i)
+                displayNode = groupnode.SelectSingleNode(displayname)
+                linkNode = groupnode.SelectSingleNode(linkname)
 
                 Dim key As String
                 Dim value As String
                 If (uniq) Then
                     ' Positions are 1-based. For example, a third node shown as "Orders" gets the
                     ' key "3-Orders", so equal display names never collide.
-                    key = i + 1 & "-" & childNode.InnerText
-                    value = childNode1.InnerText
+                    key = i + 1 & "-" & displayNode.InnerText
+                    value = linkNode.InnerText
                 ElseIf (fieldVal) Then
                     Dim indexVal As Integer
-                    Dim label As String = childNode.InnerText
+                    Dim label As String = displayNode.InnerText
                     ' The first label keeps its bare name, and later repeats are numbered from 1.
                     ' For example, A, A, A gives the keys "A", "A1", "A2".
-                    If fieldordinali.ContainsKey(label) Then
-                        indexVal = CInt(fieldordinali(label))
-                        fieldordinali.Remove(label)
-                        fieldordinali.Add(label, indexVal + 1)
+                    If labelRepeats.ContainsKey(label) Then
+                        indexVal = CInt(labelRepeats(label))
+                        labelRepeats.Remove(label)
+                        labelRepeats.Add(label, indexVal + 1)
                         label = label & (indexVal + 1).ToString
                     Else
-                        fieldordinali.Add(label, 0)
+                        labelRepeats.Add(label, 0)
                     End If
                     key = label
-                    value = childNode1.InnerText
+                    value = linkNode.InnerText
                 Else
                     ' A repeated display name makes Add throw here. The catch below then returns
                     ' only the entries added before it.
-                    key = childNode.InnerText
-                    value = childNode1.InnerText
+                    key = displayNode.InnerText
+                    value = linkNode.InnerText
                 End If
                 If (category = "application" Or category = "sharedapps") Then
                     Dim list As New ArrayList
@@ -191,14 +191,14 @@ Public Class Util
 
     Sub pathCheck()
         Dim pathstr As String
-        If exitFile = False Then
+        If pathChecked = False Then
             ' If "temp" is unset, this becomes "\Logs" at the root of the current drive.
             pathstr = System.Environment.GetEnvironmentVariable("temp") & "\Logs"
             If System.IO.Directory.Exists(pathstr) = False Then
                 System.IO.Directory.CreateDirectory(pathstr)
             End If
             path = pathstr
-            exitFile = True
+            pathChecked = True
         End If
     End Sub
 
@@ -268,7 +268,7 @@ Public Class Util
     Public Sub SendErrorMessagetoServer(ByVal response As String, ByVal ex As Exception)
         Dim surl As String = creatorUrl & "/api/xml/msaccess-migration-tool-tracker/errorMsg/add/apikey=YOUR_API_KEY&zc_ownername=zohospace"
         Dim params As String = "User_Name=" & WebUtility.UrlEncode(UserName) & "&Response=" & WebUtility.UrlEncode("Response:" & Chr(34) & response & Chr(34)) & "&Error_Message=" & WebUtility.UrlEncode(ex.ToString)
-        Dim response1 As String = getResponseFromUrl(surl, params)
+        getResponseFromUrl(surl, params)
     End Sub
 
     ''' <summary>
@@ -300,7 +300,6 @@ Public Class Util
         End If
         ' The password and e-mail are escaped because they may contain &, = or +.
         Dim params As String = "PASSWORD=" & Uri.EscapeDataString(password) & "&EMAIL_ID=" & Uri.EscapeDataString(username)
-        Dim resposeStr As String = ""
         Dim response As String = getResponseFromUrl(url, params)
         Dim result As String = ""
         Try
@@ -331,7 +330,7 @@ Public Class Util
         Try
             If (authtokenStr <> "") Then
                 Dim url As String = iamUrl & "/apiauthtoken/delete?AUTHTOKEN=" & authtokenStr
-                Dim response As String = getResponseFromUrl(url, "")
+                getResponseFromUrl(url, "")
             End If
         Catch ex As Exception
             writeToErrorLog(ex.ToString, ex.Message)
