@@ -66,8 +66,7 @@ Public Class CreatorAction
                 End If
                 formNameList = getFormList(appName, sharedBy)
                 If createNewFrm Then
-                    Dim index As Integer = 0
-                    formName = createForm(index)
+                    formName = createForm(0)
                 End If
                 If formNameList.ContainsValue(formName) Or createNewFrm = True Then
                     FieldNameList = getFieldList(appName, formName, sharedBy)
@@ -138,15 +137,15 @@ Public Class CreatorAction
             ' support message, which also stops the upload in executeMethod.
             response = response.Substring(20)
             response = response.Remove(response.IndexOf("<"))
-            Dim response1 As String = ""
+            Dim viewResponse As String = ""
             If response = "Added Successfully" Then
-                response1 = utilObj.getResponseFromUrl(url, postContView)
-                response1 = response1.Substring(20)
-                response1 = response1.Remove(response1.IndexOf("<"))
+                viewResponse = utilObj.getResponseFromUrl(url, postContView)
+                viewResponse = viewResponse.Substring(20)
+                viewResponse = viewResponse.Remove(viewResponse.IndexOf("<"))
             End If
-            ' The view is posted only after the form is added. Otherwise response1 stays "", so
+            ' The view is posted only after the form is added. Otherwise viewResponse stays "", so
             ' this one check reports a failure of either step.
-            If response1 <> "Added Successfully" Then
+            If viewResponse <> "Added Successfully" Then
                 finalMsg = utilObj.supportErrorMsg
             End If
         Catch ex As Exception
@@ -184,9 +183,8 @@ Public Class CreatorAction
                 finalMsg = "There already exists an application with the same name. Try giving a different name."
                 Return
             End If
-            Dim sb As New Text.StringBuilder()
             dObj.appname = appName
-            sb = dObj.genrateDS
+            Dim sb As Text.StringBuilder = dObj.genrateDS
             Dim postContent As String = "layoutType=-1&createType=script&appAccess=private&deploy=true&scriptaction=parse&import=pasteData&redirect=false&pagecontent=" & sb.ToString() & "&scope=creatorapi&authtoken=" + authToken
             Dim createAppURL As String = utilObj.creatorUrl + "/importScript.do?simpleimport=true&filetype=" + dObj.toolType
             Dim response As String = utilObj.getResponseFromUrl(createAppURL, postContent)
@@ -275,21 +273,21 @@ Public Class CreatorAction
             Dim totalrecords As Integer = ds.Tables.Item(dObj.frm(i).formname).Rows.Count
             'handling exceptions like Out of memmory error
             Dim groupCount As Integer = 300
-            Dim filedCount As Integer = dObj.frm(i).fldcount
+            Dim fieldCount As Integer = dObj.frm(i).fldcount
             ' For an existing form the batch size follows the form's field count, not the sheet's
             ' column count.
             If uploadRec And createNewFrm = False Then
-                filedCount = FieldNameList.Count
+                fieldCount = FieldNameList.Count
             End If
             ' Forms with more than 50 fields are sent 40 rows at a time to keep each request
             ' small.
-            If filedCount > 50 Then
+            If fieldCount > 50 Then
                 groupCount = 40
             End If
-            ' loop1 + 1 batches are sent. For example, 650 rows with groupCount 300 gives loop1 =
-            ' 2 and batches of 300, 300 and 50. When the row count is an exact multiple of
-            ' groupCount, the last pass adds no record elements.
-            Dim loop1 As Integer = totalrecords \ groupCount
+            ' lastBatch + 1 batches are sent. For example, 650 rows with groupCount 300 gives
+            ' lastBatch = 2 and batches of 300, 300 and 50. When the row count is an exact
+            ' multiple of groupCount, the last pass adds no record elements.
+            Dim lastBatch As Integer = totalrecords \ groupCount
 
             Dim firstTraversal As Boolean = True
             Dim fieldData As String = "add"
@@ -298,7 +296,7 @@ Public Class CreatorAction
                 fieldData = "addorupdate"
             End If
             FieldList = New Hashtable()
-            For x As Integer = 0 To loop1
+            For x As Integer = 0 To lastBatch
                 Dim xmlStr As New StringBuilder()
                 xmlStr.Append("<ZohoCreator><applicationlist>")
 
@@ -334,7 +332,7 @@ Public Class CreatorAction
 
                             sb1.AppendLine("<field name=""" + fieldName + """>")
 
-                            Dim data As Object = ds.Tables.Item(dObj.frm(i).formname).Rows(CInt(groupCount * x + countTraversal))(j)
+                            Dim data As Object = ds.Tables.Item(dObj.frm(i).formname).Rows(groupCount * x + countTraversal)(j)
                             ' Vertical tab is not a legal XML 1.0 character, so it is replaced
                             ' before the value is written into the request body. An empty cell
                             ' stays DBNull for the branch below.
@@ -485,7 +483,7 @@ Public Class CreatorAction
         Dim sb As New Text.StringBuilder()
         Dim failureFieldHeader As Text.StringBuilder = New Text.StringBuilder()
         Try
-            Dim nodes1 As XmlNodeList, nodes2 As XmlNodeList
+            Dim resultNodes As XmlNodeList, messageNodes As XmlNodeList
             Dim xml As XmlDocument
             Dim ms As String
             Dim fieldData As String = ""
@@ -495,20 +493,20 @@ Public Class CreatorAction
             If operationType <> "add" Then
                 fieldData = "/response/result/form/addorupdate"
             End If
-            nodes1 = xml.SelectNodes(fieldData)
-            nodes2 = xml.SelectNodes("/response/errorlist/error/message")
+            resultNodes = xml.SelectNodes(fieldData)
+            messageNodes = xml.SelectNodes("/response/errorlist/error/message")
             Dim errorMsgArr As New ArrayList
             Dim node As XmlNode
-            For msgIndex As Integer = 0 To nodes2.Count - 1
-                node = nodes2.Item(msgIndex)
+            For msgIndex As Integer = 0 To messageNodes.Count - 1
+                node = messageNodes.Item(msgIndex)
                 errorMsgArr.Add(node.InnerText)
             Next
             Dim count As Integer = 0
             Dim result As String = ""
             Dim addNodes As XmlNodeList
             Dim successNode As XmlNodeList
-            For nodeIndex As Integer = 0 To nodes1.Count - 1
-                node = nodes1(nodeIndex)
+            For nodeIndex As Integer = 0 To resultNodes.Count - 1
+                node = resultNodes(nodeIndex)
                 addNodes = node.ChildNodes
                 successNode = node.SelectNodes("status")
                 ' Every result node is expected to carry a status child. Only "Success" counts as
@@ -528,19 +526,19 @@ Public Class CreatorAction
                         ' comma, only the first character is dropped.
                         result = result.Substring(result.IndexOf(",") + 2)
                     End If
-                    Dim XN As XmlNodeList
+                    Dim fieldNodes As XmlNodeList
                     ' The record's field elements sit under the first child node, and each one's
                     ' first attribute is its field name. The timeZone and dateFormat entries are
                     ' not record data and are skipped.
-                    XN = addNodes(0).ChildNodes
+                    fieldNodes = addNodes(0).ChildNodes
                     Dim enumerator As IEnumerator
-                    enumerator = XN.GetEnumerator()
+                    enumerator = fieldNodes.GetEnumerator()
                     Dim addStr As New Text.StringBuilder()
                     Dim eleName As String
                     While enumerator.MoveNext()
-                        Dim node1 As XmlNode = CType(enumerator.Current, XmlNode)
+                        Dim fieldNode As XmlNode = CType(enumerator.Current, XmlNode)
                         Dim attrList As XmlAttributeCollection
-                        attrList = node1.Attributes
+                        attrList = fieldNode.Attributes
                         eleName = attrList(0).Value
                         If eleName <> "timeZone" And eleName <> "dateFormat" Then
                             ' header is never set back to True, so the header line is written once
@@ -550,7 +548,7 @@ Public Class CreatorAction
 
                                 failureFieldHeader.Append("""" + FieldList(eleName) + """,")
                             End If
-                            ms = node1.InnerText
+                            ms = fieldNode.InnerText
                             addStr.Append("""" + ms.Replace(Chr(34), """""") + """,")
                         End If
                     End While
@@ -578,7 +576,7 @@ Public Class CreatorAction
                         header = False
                     End If
 
-                    If (nodeIndex = nodes1.Count - 1) Then
+                    If (nodeIndex = resultNodes.Count - 1) Then
                         ' Double quotes in the message become single quotes so that the quoted CSV
                         ' field stays intact.
                         addStr.Append("""" + result.Replace(Chr(34), "'") + """")
@@ -690,8 +688,6 @@ Public Class CreatorAction
         Try
             Dim excelApp As Excel.Application
             Dim versionNumber As Version
-            excelApp = New Excel.ApplicationClass()
-
             excelApp = CreateObject("Excel.Application")
 
             versionNumber = New Version(excelApp.Version)
@@ -776,11 +772,8 @@ Public Class CreatorAction
 
     Private Sub Completed(ByVal sender As Object, ByVal e As UploadValuesCompletedEventArgs)
         Try
-            Dim rawResponse As Byte() = e.Result
-
             If uploadRec And createNewFrm = False Then
-                Dim myData As Byte() = e.Result
-                Dim pageData As String = System.Text.Encoding.ASCII.GetString(myData)
+                Dim pageData As String = System.Text.Encoding.ASCII.GetString(e.Result)
                 utilObj.writeMsg(pageData, "result.xml")
 
             End If
@@ -805,8 +798,7 @@ Public Class CreatorAction
         If (valueColumn <> "ID") And (FieldNameList.ContainsKey(valueColumn)) Then
             valueColumn = FieldNameList(valueColumn)
         End If
-        Dim aduParams As String = "&criteriaColumn=" + criteriaColumn + "&valueColumn=" + valueColumn
-        Return aduParams
+        Return "&criteriaColumn=" + criteriaColumn + "&valueColumn=" + valueColumn
     End Function
     'used to split the multivalue fields into sub tag
     Private Function multiValSplit(ByVal val As String)
@@ -823,20 +815,19 @@ Public Class CreatorAction
         Dim appMap As New Hashtable()
         Try
             Dim url As String
-            Dim xmlFilePath1 As String
-            Dim xmlFilePath2 As String
+            Dim xpath As String
+            Dim category As String
 
             url = utilObj.creatorUrl + "/api/xml/appswithid/scope=creatorapi&authtoken=" + authToken
-            xmlFilePath1 = "/response/result/application_list/applications/application"
-            xmlFilePath2 = "application"
+            xpath = "/response/result/application_list/applications/application"
+            category = "application"
             ' A shared user's applications come from the shared list, not the user's own.
             If isSharedUser Then
                 url = utilObj.creatorUrl + "/api/xml/sharedapps/scope=creatorapi&authtoken=" + authToken
-                xmlFilePath1 = "/response/result/application_list/applications/application"
-                xmlFilePath2 = "sharedapps"
+                category = "sharedapps"
             End If
 
-            appMap = utilObj.parserXml(url, xmlFilePath1, "link_name", "application_name", xmlFilePath2, False, False)
+            appMap = utilObj.parserXml(url, xpath, "link_name", "application_name", category, False, False)
         Catch ex As Exception
             finalMsg = utilObj.supportErrorMsg
             utilObj.writeToErrorLog(ex.Message, ex.ToString())
@@ -850,18 +841,18 @@ Public Class CreatorAction
 
     Public Function getFormList(ByVal applinkname As String, ByVal sharedBy As String) As Object
         Dim forms As New Hashtable()
-        Dim xmlFilePath3 As String
+        Dim xpath As String
         Dim formURL As String
         Try
 
             formURL = utilObj.creatorUrl + "/api/xml/" + applinkname + "/forms/scope=creatorapi&authtoken=" + authToken
-            xmlFilePath3 = "/response/application/formlist/form"
+            xpath = "/response/application/formlist/form"
             ' The owner parameter is added only when an owner is known.
             If sharedBy <> "" Then
                 formURL = formURL + "&zc_ownername=" & sharedBy
             End If
 
-            forms = utilObj.parserXml(formURL, xmlFilePath3, "displayname", "componentname", "form", True, False)
+            forms = utilObj.parserXml(formURL, xpath, "displayname", "componentname", "form", True, False)
         Catch ex As Exception
             finalMsg = utilObj.supportErrorMsg
             utilObj.writeToErrorLog(ex.Message, ex.ToString())
@@ -876,7 +867,7 @@ Public Class CreatorAction
     'Hash (fieldlabel,fieldlink name)
     Public Function getFieldList(ByVal applinkname As String, ByVal frmlinkName As String, ByVal sharedBy As String) As Object
         Dim fields As New Hashtable()
-        Dim xmlFilePath As String
+        Dim xpath As String
         Dim formXmlURL As String
         Try
 
@@ -884,10 +875,10 @@ Public Class CreatorAction
             If sharedBy <> "" Then
                 formXmlURL = formXmlURL + "&zc_ownername=" + sharedBy
             End If
-            xmlFilePath = "/result/Fields"
+            xpath = "/result/Fields"
 
 
-            fields = utilObj.parserXml(formXmlURL, xmlFilePath, "DisplayName", "FieldName", "fields", False, True)
+            fields = utilObj.parserXml(formXmlURL, xpath, "DisplayName", "FieldName", "fields", False, True)
         Catch ex As Exception
             finalMsg = utilObj.supportErrorMsg
             utilObj.writeToErrorLog(ex.Message, ex.ToString)

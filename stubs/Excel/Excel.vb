@@ -13,10 +13,6 @@ Public Class Application
     End Sub
 End Class
 
-Public Class ApplicationClass
-    Inherits Application
-End Class
-
 Public Class Workbooks
     Public Function Add() As Workbook
         Return New Workbook
