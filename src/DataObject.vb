@@ -228,8 +228,7 @@ Public Class DataObject
 
         Try
 
-            Dim restrictions(3) As String
-            restrictions = {Nothing, Nothing, Nothing, "table"}
+            Dim restrictions As String() = {Nothing, Nothing, Nothing, "table"}
 
 
             ' For accessing mdb file 
@@ -330,7 +329,7 @@ Public Class DataObject
 
             Dim rd As DataTableReader = tbl.CreateDataReader()
             Dim c, d, p, q As Integer
-            Dim g As String
+            Dim tableName As String
             Dim tblcolomn As DataTable
 
             ' One slot per schema row plus a spare; slots left by skipped tables stay Nothing at
@@ -348,7 +347,7 @@ Public Class DataObject
             ' Placeholder at index 0, so each display name sits one position after its frm index.
             tableNameList.Add("-Select-")
 
-            Dim restrictions(2) As String
+            Dim restrictions As String()
 
             While rd.Read()
                 Try
@@ -357,10 +356,10 @@ Public Class DataObject
                     ' so it equals c after each pass and only frm(0) to frm(frmcount-1) are
                     ' filled.
                     frmcount = frmcount + 1
-                    g = rd.GetString(2)
+                    tableName = rd.GetString(2)
 
 
-                    restrictions = {Nothing, Nothing, rd.GetString(2)}
+                    restrictions = {Nothing, Nothing, tableName}
                     If toolType = "FileMaker" Then
 
                         tblcolomn = dsCon.GetSchema("columns", restrictions)
@@ -381,7 +380,7 @@ Public Class DataObject
                         Continue While
                     End If
 
-                    frm(c) = New Form(g, tblcolomn.Rows.Count)
+                    frm(c) = New Form(tableName, tblcolomn.Rows.Count)
 
                     createfrm = ""
 
@@ -452,27 +451,25 @@ Public Class DataObject
                             ' as abc.
                             Dim de As String = row.GetValue(8).ToString()
                             If Not Trim(de) = "" Then
-                                Dim temp1 As String = Chr(34)
-                                de = de.Replace(temp1, "")
+                                de = de.Replace(Chr(34), "")
                                 frm(c).flddt(d).def = de
                             End If
                             ' Maps the schema type code to a form type; any code not listed
                             ' becomes "Single", which is written as text.
                             Dim dbtype As Integer = row.GetValue(11)
-                            Dim datt As String = ""
-                            If dbtype = 130 Then
+                            If dbtype = OleDbType.WChar Then
                                 frm(c).flddt(d).datatype = "Single"
-                            ElseIf dbtype = 128 Then
+                            ElseIf dbtype = OleDbType.Binary Then
                                 frm(c).flddt(d).datatype = "none"
-                            ElseIf dbtype = 3 Then
+                            ElseIf dbtype = OleDbType.Integer Then
                                 frm(c).flddt(d).datatype = "Number"
-                            ElseIf dbtype = 6 Then
+                            ElseIf dbtype = OleDbType.Currency Then
                                 frm(c).flddt(d).datatype = "Currency"
-                            ElseIf dbtype = 7 Then
+                            ElseIf dbtype = OleDbType.Date Then
                                 frm(c).flddt(d).datatype = "Date Time"
-                            ElseIf dbtype = 5 Then
+                            ElseIf dbtype = OleDbType.Double Then
                                 frm(c).flddt(d).datatype = "Decimal"
-                            ElseIf dbtype = 11 Then
+                            ElseIf dbtype = OleDbType.Boolean Then
                                 frm(c).flddt(d).datatype = "Decision"
                             Else
                                 frm(c).flddt(d).datatype = "Single"
@@ -997,7 +994,7 @@ Public Class DataObject
         Dim repFld As New StringBuilder
         Dim htmp As New Hashtable
 
-        Dim h As String
+        Dim fieldType As String
 
         'Starting of DS file
 
@@ -1005,14 +1002,8 @@ Public Class DataObject
         formsb.AppendLine("        {")
         formsb.AppendLine("        displayname  =  """ & disname & """")
 
-        Dim fldcount As Integer = frmDetail.fldcount
+        For j = 0 To frmDetail.fldcount - 1
 
-
-        repFld = New StringBuilder
-
-        For j = 0 To fldcount - 1
-
-            Dim f As String = frmDetail.flddt(j).fldname
             Dim prefix As String = ""
 
             ' Prefixes combine, so a required key field is written "must have unique <name>".
@@ -1041,9 +1032,9 @@ Public Class DataObject
             formsb.AppendLine("        (")
             formsb.AppendLine("        displayname = """ & disp & """")
 
-            h = frmDetail.flddt(j).datatype
+            fieldType = frmDetail.flddt(j).datatype
 
-            Select Case h
+            Select Case fieldType
                 Case "Single"
                     formsb.AppendLine("        Type = text")
                     If frmDetail.flddt(j).priv Then
@@ -1158,22 +1149,21 @@ Public Class DataObject
 
             'Formating the Default value
             If Not Trim(frmDetail.flddt(j).def) = "" Then
-                Select Case h
+                Select Case fieldType
                     Case "Single", "Email", "Dropdown", "Radio", "checkbox"
-                        Dim temp As String = frmDetail.flddt(j).def
                         ' Text defaults longer than 100 characters are dropped. Shorter ones are
                         ' URI-escaped, e.g. "New York" -> "New%20York".
-                        If temp.Length <= 100 Then
+                        If frmDetail.flddt(j).def.Length <= 100 Then
                             formsb.AppendLine("         defaultvalue  =   """ & Uri.EscapeUriString(frmDetail.flddt(j).def) & """")
                         End If
                     Case "Date Time", "Date"
-                        Dim s As Boolean
-                        If h.Equals("Date Time") Then
-                            s = True
+                        Dim isTime As Boolean
+                        If fieldType.Equals("Date Time") Then
+                            isTime = True
                         Else
-                            s = False
+                            isTime = False
                         End If
-                        Dim dval As String = util.formatDate(frmDetail.flddt(j).def, s)
+                        Dim dval As String = util.formatDate(frmDetail.flddt(j).def, isTime)
                         ' In VB an empty string equals Nothing, so an empty formatted date is
                         ' skipped as well.
                         If dval <> Nothing Then
@@ -1208,7 +1198,7 @@ Public Class DataObject
             End If
             'End of formating the Description
 
-            repFld.AppendLine("        " & f)
+            repFld.AppendLine("        " & frmDetail.flddt(j).fldname)
             formsb.AppendLine("         )")
 
         Next
@@ -1243,7 +1233,6 @@ Public Class DataObject
     Public Function genrateDS() As StringBuilder
 
         Dim sb As New StringBuilder
-        Dim loopstop As Integer
 
         Dim sb1 As New StringBuilder
 
@@ -1258,9 +1247,7 @@ Public Class DataObject
         sb1.AppendLine("   section Reports")
         sb1.AppendLine("     {")
 
-        loopstop = frmcount
-
-        For r = 0 To loopstop - 1
+        For r = 0 To frmcount - 1
             Dim hnew As Hashtable = createFormAndViews(r, frm(r).formname, frm(r).formdisp)
             sb.AppendLine(hnew("forms"))
             sb1.AppendLine(hnew("views"))
@@ -1315,38 +1302,37 @@ Public Class DataObject
     ''' </summary>
     Public Sub tablehierarchy()
 
-        Dim tmp1, temppp As New ArrayList
+        Dim stillChildren As New ArrayList
 
-        tmp1 = fkey1
-        Dim sss As Integer = 0
-        While sss < fkey.Count
-            Dim sss1 As Integer = 0
-            While sss1 < tempsno
-                If fkey(sss) = temprel(sss1).parentform.ToLower() Then
-                    For v = sss1 To tempsno - 2
+        Dim keyIndex As Integer = 0
+        While keyIndex < fkey.Count
+            Dim relIndex As Integer = 0
+            While relIndex < tempsno
+                If fkey(keyIndex) = temprel(relIndex).parentform.ToLower() Then
+                    For v = relIndex To tempsno - 2
                         temprel(v) = temprel(v + 1)
                     Next
                     tempsno = tempsno - 1
                     ' Step back so the relation just shifted into this slot is checked as well.
-                    sss1 = sss1 - 1
+                    relIndex = relIndex - 1
                     temprel(tempsno) = Nothing
                 End If
-                sss1 = sss1 + 1
+                relIndex = relIndex + 1
             End While
 
-            temppp.Clear()
+            stillChildren.Clear()
             For s = 0 To tempsno - 1
                 If Not temprel(s).chilform = "" Then
-                    If temppp.Contains(temprel(s).chilform) Then
+                    If stillChildren.Contains(temprel(s).chilform) Then
                     Else
-                        temppp.Add(temprel(s).chilform)
+                        stillChildren.Add(temprel(s).chilform)
                     End If
                 End If
             Next
 
             Dim k As Integer = 0
             While k < fkey1.Count
-                If temppp.Contains(fkey1(k)) Then
+                If stillChildren.Contains(fkey1(k)) Then
                 Else
                     fkey.Add(fkey1(k))
                 End If
@@ -1355,11 +1341,11 @@ Public Class DataObject
 
             fkey1.Clear()
 
-            For a = 0 To temppp.Count - 1
-                fkey1.Add(temppp(a))
+            For a = 0 To stillChildren.Count - 1
+                fkey1.Add(stillChildren(a))
             Next
 
-            sss = sss + 1
+            keyIndex = keyIndex + 1
         End While
 
     End Sub
