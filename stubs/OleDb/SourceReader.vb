@@ -12,12 +12,15 @@ Namespace Global.System.Data.OleDb
     Friend NotInheritable Class SourceReader
         ''' <summary>The .NET type that holds each OLE DB type code's values.</summary>
         Private Shared ReadOnly ValueTypes As New Dictionary(Of Integer, Type) From {
-            {2, GetType(Short)}, {3, GetType(Integer)}, {4, GetType(Single)}, {5, GetType(Double)},
-            {6, GetType(Decimal)}, {7, GetType(DateTime)}, {11, GetType(Boolean)}, {17, GetType(Byte)},
-            {72, GetType(String)}, {128, GetType(Byte())}, {130, GetType(String)}, {131, GetType(Decimal)}}
+            {OleDbType.SmallInt, GetType(Short)}, {OleDbType.Integer, GetType(Integer)}, {OleDbType.Single, GetType(Single)},
+            {OleDbType.Double, GetType(Double)}, {OleDbType.Currency, GetType(Decimal)}, {OleDbType.Date, GetType(DateTime)},
+            {OleDbType.Boolean, GetType(Boolean)}, {OleDbType.UnsignedTinyInt, GetType(Byte)}, {OleDbType.Guid, GetType(String)},
+            {OleDbType.Binary, GetType(Byte())}, {OleDbType.WChar, GetType(String)}, {OleDbType.Numeric, GetType(Decimal)}}
         Private Shared ReadOnly AccessTypes As New Dictionary(Of String, Integer) From {
-            {"Boolean", 11}, {"Byte", 17}, {"Integer", 2}, {"Long Integer", 3}, {"Currency", 6}, {"Single", 4},
-            {"Double", 5}, {"DateTime", 7}, {"OLE", 128}, {"Binary", 128}, {"Replication ID", 72}, {"Numeric", 131}}
+            {"Boolean", OleDbType.Boolean}, {"Byte", OleDbType.UnsignedTinyInt}, {"Integer", OleDbType.SmallInt},
+            {"Long Integer", OleDbType.Integer}, {"Currency", OleDbType.Currency}, {"Single", OleDbType.Single},
+            {"Double", OleDbType.Double}, {"DateTime", OleDbType.Date}, {"OLE", OleDbType.Binary}, {"Binary", OleDbType.Binary},
+            {"Replication ID", OleDbType.Guid}, {"Numeric", OleDbType.Numeric}}
         ''' <summary>How many rows the drivers look at to guess a column's type.</summary>
         Private Const GuessRows As Integer = 8
         Private Const AccessNull As String = "\N"
@@ -31,7 +34,7 @@ Namespace Global.System.Data.OleDb
                     While reader.Read()
                         rows.Add(Enumerable.Range(0, reader.FieldCount).Select(Function(i) reader.GetValue(i)).ToArray())
                     End While
-                    AddGuessedTable(data, If(reader.Name.Contains(" "), "'" & reader.Name & "$'", reader.Name & "$"), rows, {5, 7, 11})
+                    AddGuessedTable(data, If(reader.Name.Contains(" "), "'" & reader.Name & "$'", reader.Name & "$"), rows, {OleDbType.Double, OleDbType.Date, OleDbType.Boolean})
                 Loop While reader.NextResult()
             End Using
             Return data
@@ -44,7 +47,7 @@ Namespace Global.System.Data.OleDb
             Array.Sort(files, StringComparer.OrdinalIgnoreCase)
             For Each file As String In files
                 Using parser As New FileIO.TextFieldParser(file)
-                    AddGuessedTable(data, Path.GetFileName(file).Replace(".", "#"), ReadFields(parser), {3, 5, 7})
+                    AddGuessedTable(data, Path.GetFileName(file).Replace(".", "#"), ReadFields(parser), {OleDbType.Integer, OleDbType.Double, OleDbType.Date})
                 End Using
             Next
             Return data
@@ -64,7 +67,7 @@ Namespace Global.System.Data.OleDb
                 End If
                 m = Regex.Match(line, "^\s+\[(.+?)\]\s+(.+?)(?: \(\d+\))?(?: NOT NULL)?,?\s*$")
                 If m.Success Then
-                    AddColumn(table, m.Groups(1).Value, If(AccessTypes.ContainsKey(m.Groups(2).Value), AccessTypes(m.Groups(2).Value), 130))
+                    AddColumn(table, m.Groups(1).Value, If(AccessTypes.ContainsKey(m.Groups(2).Value), AccessTypes(m.Groups(2).Value), OleDbType.WChar))
                 End If
             Next
             For Each line As String In Mdb("mdb-schema", file, "mysql").Split(ChrW(10))
@@ -143,7 +146,7 @@ Namespace Global.System.Data.OleDb
                 Dim sample As List(Of Object) = body.Take(GuessRows).Select(Function(r) Cell(r, index)).Where(Function(v) v IsNot Nothing).ToList()
                 Dim kind As Integer = kinds.FirstOrDefault(Function(k) sample.Count > 0 AndAlso sample.All(Function(v) Typed(v, k) IsNot Nothing))
                 Dim title As String = Convert.ToString(Cell(header, i))
-                AddColumn(table, If(title = "", "F" & (i + 1), title), If(kind = 0, 130, kind))
+                AddColumn(table, If(title = "", "F" & (i + 1), title), If(kind = 0, OleDbType.WChar, kind))
             Next
             For Each r As Object() In body
                 table.Rows.Add(Enumerable.Range(0, table.Columns.Count).Select(Function(i) If(Typed(Cell(r, i), CInt(table.Columns(i).ExtendedProperties("DATA_TYPE"))), DBNull.Value)).ToArray())
@@ -163,7 +166,7 @@ Namespace Global.System.Data.OleDb
             Try
                 If value Is Nothing Then
                     Return Nothing
-                ElseIf kind = 130 Then
+                ElseIf kind = OleDbType.WChar Then
                     Return Convert.ToString(value)
                 ElseIf TypeOf value Is String Then
                     Return Convert.ChangeType(value, ValueTypes(kind), CultureInfo.InvariantCulture)
